@@ -35,7 +35,7 @@ Partial Public Class Form1
         Dim i As Long
         Dim res As Long
 
-        Lanvovex2255Api.S2255_DeviceOpen(0, hdev)
+        res = Lanvovex2255Api.S2255_DeviceOpen(0, hdev)
         If (res <> 0) Then
             MsgBox("Could not open board")
             Me.Dispose(True)
