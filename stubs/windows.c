@@ -61,15 +61,16 @@ typedef struct {
     int32_t biCompression;
 } BITMAPINFOHEADER;
 
+int GdipGetDC(void *graphics, void **hdc);
 int GdipReleaseDC(void *graphics, void *hdc);
 int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, void *scan0, void **bitmap);
 int GdipDrawImageI(void *graphics, void *image, int x, int y);
 int GdipDisposeImage(void *image);
 
-/* Under Mono the device context is libgdiplus's graphics, marked busy until released: it is left
-   released, since Mono's Graphics.Dispose deletes it without releasing it. Draws the
-   given scan lines of a 24-bit BI_RGB DIB, their whole width, with their top left corner at XDest,
-   YDest; the source rectangle's arguments are not used. Returns the number of lines drawn. */
+/* Under Mono the device context is libgdiplus's graphics, busy while the program holds its device
+   context: released to draw on, then taken again. Draws the given scan lines of a 24-bit BI_RGB
+   DIB, their whole width, with their top left corner at XDest, YDest; the source rectangle's
+   arguments are not used. Returns the number of lines drawn. */
 int SetDIBitsToDevice(void *hdc, int x, int y, int cx, int cy, int xsrc, int ysrc, int start, int lines,
                       const uint8_t *bits, const BITMAPINFOHEADER *bmi, int use)
 {
@@ -82,12 +83,13 @@ int SetDIBitsToDevice(void *hdc, int x, int y, int cx, int cy, int xsrc, int ysr
         for (int i = 0; i < w; i++)
             argb[j * w + i] = 0xff000000u | s[3 * i + 2] << 16 | s[3 * i + 1] << 8 | s[3 * i];
     }
-    void *bitmap;
+    void *bitmap, *again;
     GdipReleaseDC(hdc, hdc);
     if (GdipCreateBitmapFromScan0(w, lines, w * 4, 0x26200a, argb, &bitmap) == 0) {
         if (GdipDrawImageI(hdc, bitmap, x, y + (bmi->biHeight > 0 ? h - start - lines : start)) == 0) drawn = lines;
         GdipDisposeImage(bitmap);
     }
+    GdipGetDC(hdc, &again);
     free(argb);
     return drawn;
 }
