@@ -8,7 +8,8 @@ Public Class Form1Tests
         Return form
     End Function
 
-    ' Runs the action, closing each message box that it shows; returns their texts.
+    ' Runs the action, closing each message box that it shows; returns their texts (Mono's message
+    ' box keeps its text in msgbox_text).
     Private Shared Function Messages(action As Action) As List(Of String)
         Dim texts As New List(Of String)
         Using timer As New Timer With {.Interval = 100}
