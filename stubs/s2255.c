@@ -8,7 +8,7 @@
 #include <unistd.h>
 
 int stub_event_new(void);
-void stub_event_set(int handle);
+void stub_event_set(int handle, int state);
 
 typedef struct {
     int32_t biSize, biWidth, biHeight;
@@ -98,7 +98,7 @@ static void *acquire(void *arg)
         pthread_mutex_lock(&lock);
         c->held[i] = 1;
         pthread_mutex_unlock(&lock);
-        stub_event_set(c->event);
+        stub_event_set(c->event, 1);
         usleep(1000000 * c->mode.fdec / (c->mode.format == PAL ? 25 : 30));
     }
 }
@@ -168,6 +168,7 @@ int S2255_StartAcquire(int hdev, int chn, int *hevent)
     struct channel *c = channel(hdev, chn);
     if (!c || c->running || c->nframes == 0) return -1;
     if (!c->event) c->event = stub_event_new();
+    stub_event_set(c->event, 0);    /* clears an earlier start's signal that no one waited for */
     memset(c->held, 0, sizeof c->held);
     c->running = 1;
     if (pthread_create(&c->thread, 0, acquire, c) != 0) {

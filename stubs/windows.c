@@ -26,10 +26,10 @@ int stub_event_new(void)
     return handle;
 }
 
-void stub_event_set(int handle)
+void stub_event_set(int handle, int state)
 {
     pthread_mutex_lock(&lock);
-    signalled[handle - FIRST_HANDLE] = 1;
+    signalled[handle - FIRST_HANDLE] = state;
     pthread_cond_broadcast(&changed);
     pthread_mutex_unlock(&lock);
 }
