@@ -14,7 +14,7 @@ Partial Public Class Form1
     Const FRAME_SIZE = 1327104
     <VBFixedArray(FRAME_SIZE)> Dim picdata1() As Byte
     <VBFixedArray(FRAME_SIZE)> Dim picdata2() As Byte
-    Dim gc_pic1, gc_pic2 As GCHandle
+    Dim gc_pic1, gc_pic2, gc_buf As GCHandle
 
     Public Sub New()
         MyBase.New()
@@ -29,6 +29,7 @@ Partial Public Class Form1
     Private Sub Form1_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Leave
         gc_pic1.Free()
         gc_pic2.Free()
+        gc_buf.Free()
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -69,6 +70,9 @@ Partial Public Class Form1
         ' ToInt32 throws OverflowException if an address does not fit in 32 bits.
         buffer1.frame1.pdata = gc_pic1.AddrOfPinnedObject.ToInt32
         buffer1.frame2.pdata = gc_pic2.AddrOfPinnedObject.ToInt32
+        ' The driver keeps the address of the registered buffer, so a pinned copy of it, made once
+        ' its frame addresses are set, is what RegBuffer gets.
+        gc_buf = GCHandle.Alloc(buffer1, GCHandleType.Pinned)
     End Sub
 
     Function VarPtr(ByVal e As Object) As Integer
@@ -127,7 +131,7 @@ Partial Public Class Form1
             Exit Sub
         End If
         ' Must succeed before StartAcquire on channel 1.
-        res = Lanvovex2255Api.S2255_RegBuffer(hdev, 1, VarPtr(buffer1), FRAME_SIZE)
+        res = Lanvovex2255Api.S2255_RegBuffer(hdev, 1, gc_buf.AddrOfPinnedObject, FRAME_SIZE)
         If (res <> 0) Then
             MsgBox("Could not reg buffer")
             Exit Sub

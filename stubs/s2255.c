@@ -23,7 +23,7 @@ enum { CHANNELS = 4, MAX_FRAMES = 64, NTSC = 1, PAL = 2, SCALE_4CIFS = 1, SCALE_
 struct channel {
     MODE2255 mode;
     int nframes;
-    uint8_t *frames[MAX_FRAMES];
+    const int32_t *buffer;       /* the registered BUFFER2255, read again for each frame */
     int held[MAX_FRAMES];        /* filled, and not yet given back by S2255_DqBuf */
     int event, running;
     unsigned count;              /* pictures made so far */
@@ -94,7 +94,7 @@ static void *acquire(void *arg)
         int running = c->running;
         pthread_mutex_unlock(&lock);
         if (!running) return 0;
-        paint(c->frames[i], &c->mode, c->count++);
+        paint((uint8_t *)(uintptr_t)(uint32_t)c->buffer[1 + i], &c->mode, c->count++);
         pthread_mutex_lock(&lock);
         c->held[i] = 1;
         pthread_mutex_unlock(&lock);
@@ -145,13 +145,14 @@ int S2255_SetMode(int hdev, int chn, const MODE2255 *mode)
     return 0;
 }
 
-/* pbuf is a BUFFER2255: the number of frames, then each frame's address as 32 bits. */
+/* pbuf is a BUFFER2255: the number of frames, then each frame's address as 32 bits. It is kept, not
+   copied: each frame's address is read from it when that frame is filled. */
 int S2255_RegBuffer(int hdev, int chn, const int32_t *pbuf, int size)
 {
     struct channel *c = set_channel(hdev, chn);
     if (!c || c->running || pbuf[0] < 1 || pbuf[0] > MAX_FRAMES || size < image_size(&c->mode)) return -1;
     c->nframes = pbuf[0];
-    for (int i = 0; i < c->nframes; i++) c->frames[i] = (uint8_t *)(uintptr_t)(uint32_t)pbuf[1 + i];
+    c->buffer = pbuf;
     return 0;
 }
 

@@ -63,10 +63,18 @@ Public Class Form1Tests
     Public Sub ContinuousCaptureDrawsFramesUntilStopAndStartsAgain()
         Using form = Shown()
             For round = 1 To 2
-                Dim share As Double
-                Using stopper As New Timer With {.Interval = 500}
+                Dim share As Double, ticks = 0
+                ' A collection mid-stream, and new objects where unpinned ones were: the driver
+                ' reads the registered buffer for each frame.
+                Using stopper As New Timer With {.Interval = 250}
                     AddHandler stopper.Tick,
                         Sub()
+                            ticks += 1
+                            If ticks = 1 Then
+                                GC.Collect()
+                                Dim junk = Enumerable.Range(0, 100000).Select(Function(i) New Byte(15) {}).ToList()
+                                Return
+                            End If
                             stopper.Stop()
                             share = PictureShare(form)
                             form.ButtonStopStream.PerformClick()
