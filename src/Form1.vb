@@ -40,6 +40,7 @@ Partial Public Class Form1
         If (res <> 0) Then
             MsgBox("Could not open board")
             Me.Dispose(True)
+            Exit Sub
         End If
         mode.bright = 0
         mode.contrast = &H5C

@@ -113,7 +113,7 @@ Public Class Form1Tests
         Dim hdev As Integer
         S2255_DeviceOpen(0, hdev)
         Try
-            Assert.Equal("Could not open board", Messages(AddressOf New Form1().Show).FirstOrDefault())
+            Assert.Equal({"Could not open board"}, Messages(AddressOf New Form1().Show))
         Finally
             S2255_DeviceClose(hdev)
         End Try
