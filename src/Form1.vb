@@ -109,8 +109,8 @@ Partial Public Class Form1
         bmiheader.bmiHeader.biXPelsPerMeter = 0
         bmiheader.bmiHeader.biYPelsPerMeter = 0
 
-        x = Lanvovex2255Api.S2255_GrabFrame(hdev, 1, picdata1, FRAME_SIZE, 1000, VarPtr(bmiheader))
-        x = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader.bmiHeader.biWidth, bmiheader.bmiHeader.biHeight, 0, 0, 0, bmiheader.bmiHeader.biHeight, picdata1, VarPtr(bmiheader), 0)
+        x = Lanvovex2255Api.S2255_GrabFrame(hdev, 1, picdata1, FRAME_SIZE, 1000, bmiheader)
+        x = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader.bmiHeader.biWidth, bmiheader.bmiHeader.biHeight, 0, 0, 0, bmiheader.bmiHeader.biHeight, picdata1, bmiheader, 0)
 
     End Sub
 
@@ -169,9 +169,9 @@ Partial Public Class Form1
             ' Assumes frames arrive alternately, frame1 (picdata1) then frame2 (picdata2),
             ' matching bmiheader(0) and bmiheader(1).
             If (view_frame_num = 0) Then
-                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata1, VarPtr(bmiheader(0)), 0)
+                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata1, bmiheader(0), 0)
             ElseIf (view_frame_num = 1) Then
-                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata2, VarPtr(bmiheader(1)), 0)
+                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata2, bmiheader(1), 0)
             End If
             ' Runs after drawing, so picdata is read before this index is passed back.
             res = Lanvovex2255Api.S2255_DqBuf(hdev, 1, view_frame_num)

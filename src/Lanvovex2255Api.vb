@@ -230,7 +230,7 @@ Module Lanvovex2255Api
     Public Declare Function S2255_GetStatus Lib "s2255.dll" Alias "_S2255_GetStatus@4" (ByVal hdev As Int32) As Int32
     Public Declare Function S2255_GetImageSize Lib "s2255.dll" Alias "_S2255_GetImageSize@4" (ByRef mode As MODE2255) As Int32
     Public Declare Function S2255_fill_bmi_vbhelper Lib "s2255.dll" Alias "_S2255_fill_bmi_vbhelper@16" (ByVal hdev As Int32, ByRef lpbmi As BITMAPINFO, ByVal chn As Int32, ByVal frm As Int32) As Int32
-    Public Declare Function S2255_GrabFrame Lib "s2255.dll" Alias "_S2255_GrabFrame@24" (ByVal hdev As Int32, ByVal chn As Int32, ByVal pFrame() As Byte, ByVal size As Int32, ByVal timeout As Int32, ByVal lpbmi As IntPtr) As Int32
+    Public Declare Function S2255_GrabFrame Lib "s2255.dll" Alias "_S2255_GrabFrame@24" (ByVal hdev As Int32, ByVal chn As Int32, ByVal pFrame() As Byte, ByVal size As Int32, ByVal timeout As Int32, ByRef lpbmi As BITMAPINFO) As Int32
     Public Declare Function S2255_GetVidStatus Lib "s2255.dll" Alias "_S2255_GetVidStatus@12" (ByVal hdev As Int32, ByVal chn As Int32, ByRef status As Int32) As Int32
     Public Declare Function S2255_vbnetonly_copy_buf Lib "s2255.dll" Alias "_S2255_vbnetonly_copy_buf@16" (ByVal idx As Int32, ByRef pframe As FRAME, ByVal lpbmi As IntPtr, ByRef pdest As Byte) As Int32
 #End Region
@@ -251,7 +251,7 @@ Module Lanvovex2255Api
     ''' whose header describes those bits. With fuColorUse 0 (DIB_RGB_COLORS), any colour table
     ''' holds literal RGB values.
     ''' </summary>
-    Public Declare Function SetDIBitsToDevice Lib "gdi32" (ByVal hDC As IntPtr, ByVal XDest As Int32, ByVal YDest As Int32, ByVal cx As Int32, ByVal cy As Int32, ByVal XSrc As Int32, ByVal YSrc As Int32, ByVal uStartScan As Int32, ByVal cScanLines As Int32, ByVal lpvbits As Byte(), ByVal lpbmi As IntPtr, ByVal fuColorUse As Int32) As Int32
+    Public Declare Function SetDIBitsToDevice Lib "gdi32" (ByVal hDC As IntPtr, ByVal XDest As Int32, ByVal YDest As Int32, ByVal cx As Int32, ByVal cy As Int32, ByVal XSrc As Int32, ByVal YSrc As Int32, ByVal uStartScan As Int32, ByVal cScanLines As Int32, ByVal lpvbits As Byte(), ByRef lpbmi As BITMAPINFO, ByVal fuColorUse As Int32) As Int32
 #End Region
 
     Public Const SCALE_4CIFS = &H1
