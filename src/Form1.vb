@@ -87,8 +87,8 @@ Partial Public Class Form1
         Dim x As Int32
         Dim bmiheader As Lanvovex2255Api.BITMAPINFO
 
-        ' stopflag starts at 0, so single grab works only once Stop has set it to 1.
-        If (stopflag = 0) Then
+        ' Refused while the continuous capture loop runs, until Stop has ended it.
+        If (acquiring_flag = 1) Then
             MsgBox("stop continuous capture first")
             Exit Sub
         End If

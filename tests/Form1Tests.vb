@@ -90,13 +90,24 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub SingleGrabDrawsAFrameOnceCaptureIsStopped()
+    Public Sub SingleGrabDrawsAFrameUnlessCaptureRuns()
         Using form = Shown()
-            Assert.Equal({"stop continuous capture first"}, Messages(Sub() form.Button1.PerformClick()))
             Assert.True(PictureShare(form) < 0.1)
-            form.ButtonStopStream.PerformClick()
             Assert.Empty(Messages(Sub() form.Button1.PerformClick()))
             Assert.True(PictureShare(form) > 0.5)
+            Dim during As List(Of String) = Nothing
+            Using stopper As New Timer With {.Interval = 250}
+                AddHandler stopper.Tick,
+                    Sub()
+                        stopper.Stop()
+                        during = Messages(Sub() form.Button1.PerformClick())
+                        form.ButtonStopStream.PerformClick()
+                    End Sub
+                stopper.Start()
+                form.ButtonStartStream.PerformClick()
+            End Using
+            Assert.Equal({"stop continuous capture first"}, during)
+            Assert.Empty(Messages(Sub() form.Button1.PerformClick()))
         End Using
     End Sub
 
