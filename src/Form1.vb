@@ -111,6 +111,8 @@ Partial Public Class Form1
 
         x = Lanvovex2255Api.S2255_GrabFrame(hdev, 1, picdata1, FRAME_SIZE, 1000, bmiheader)
         x = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader.bmiHeader.biWidth, bmiheader.bmiHeader.biHeight, 0, 0, 0, bmiheader.bmiHeader.biHeight, picdata1, bmiheader, 0)
+        graph.ReleaseHdc(hDC)
+        graph.Dispose()
 
     End Sub
 
@@ -121,8 +123,6 @@ Partial Public Class Form1
         Dim bmiheader(2) As Lanvovex2255Api.BITMAPINFO
         Dim array(1024) As Byte
 
-        Dim graph = PanelVideoWindow.CreateGraphics
-        Dim g2 As IntPtr = graph.GetHdc
         Dim retval As Int64
 
         ' DoEvents in the stream loop lets Start be clicked again mid-stream, so this flag stops a
@@ -156,6 +156,8 @@ Partial Public Class Form1
         PanelVideoWindow.Width = bmiheader(0).bmiHeader.biWidth
         PanelVideoWindow.Height = bmiheader(0).bmiHeader.biHeight
         stopflag = 0
+        Dim graph = PanelVideoWindow.CreateGraphics
+        Dim g2 As IntPtr = graph.GetHdc
         Do
             ' Any result other than 0, whether a timeout after 2000 ms or a failure, stops
             ' acquisition.
@@ -164,6 +166,8 @@ Partial Public Class Form1
                 MsgBox("Timeout waiting for frame ready")
                 Lanvovex2255Api.S2255_StopAcquire(hdev, 1)
                 acquiring_flag = 0
+                graph.ReleaseHdc(g2)
+                graph.Dispose()
                 Exit Sub
             End If
             ' Assumes frames arrive alternately, frame1 (picdata1) then frame2 (picdata2),
@@ -185,6 +189,8 @@ Partial Public Class Form1
         Loop Until stopflag = 1
         res = Lanvovex2255Api.S2255_StopAcquire(hdev, 1)
         acquiring_flag = 0
+        graph.ReleaseHdc(g2)
+        graph.Dispose()
     End Sub
 
     Private Sub ButtonStopStream_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonStopStream.Click
