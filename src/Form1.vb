@@ -59,7 +59,7 @@ Partial Public Class Form1
             End If
         Next
         ' Matches the two pinned buffers, frame1 and frame2.
-        buffer1.dwFrames = 2
+        buffer1.dwFrames = NUMFRAMES
 
         ' The upper bound is inclusive, so each array holds FRAME_SIZE + 1 bytes.
         ReDim picdata1(FRAME_SIZE)
@@ -109,7 +109,7 @@ Partial Public Class Form1
         bmiheader.bmiHeader.biXPelsPerMeter = 0
         bmiheader.bmiHeader.biYPelsPerMeter = 0
 
-        x = Lanvovex2255Api.S2255_GrabFrame(hdev, 1, picdata1, FRAME_SIZE, 1000, bmiheader)
+        x = Lanvovex2255Api.S2255_GrabFrame(hdev, ACTIVE_CHANNEL, picdata1, FRAME_SIZE, 1000, bmiheader)
         x = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader.bmiHeader.biWidth, bmiheader.bmiHeader.biHeight, 0, 0, 0, bmiheader.bmiHeader.biHeight, picdata1, bmiheader, 0)
         graph.ReleaseHdc(hDC)
         graph.Dispose()
@@ -132,16 +132,16 @@ Partial Public Class Form1
             Exit Sub
         End If
         ' Must succeed before StartAcquire on channel 1.
-        res = Lanvovex2255Api.S2255_RegBuffer(hdev, 1, gc_buf.AddrOfPinnedObject, FRAME_SIZE)
+        res = Lanvovex2255Api.S2255_RegBuffer(hdev, ACTIVE_CHANNEL, gc_buf.AddrOfPinnedObject, FRAME_SIZE)
         If (res <> 0) Then
             MsgBox("Could not reg buffer")
             Exit Sub
         End If
 
         For n = 0 To 1
-            Lanvovex2255Api.S2255_fill_bmi_vbhelper(hdev, bmiheader(n), 1, n)
+            Lanvovex2255Api.S2255_fill_bmi_vbhelper(hdev, bmiheader(n), ACTIVE_CHANNEL, n)
         Next
-        Me.res = Lanvovex2255Api.S2255_StartAcquire(hdev, 1, hevent)
+        Me.res = Lanvovex2255Api.S2255_StartAcquire(hdev, ACTIVE_CHANNEL, hevent)
         If (res <> 0) Then
             MsgBox("Could not start acquire")
             Exit Sub
@@ -164,7 +164,7 @@ Partial Public Class Form1
             retval = Lanvovex2255Api.WaitForSingleObject(hevent, 2000)
             If (retval <> 0) Then
                 MsgBox("Timeout waiting for frame ready")
-                Lanvovex2255Api.S2255_StopAcquire(hdev, 1)
+                Lanvovex2255Api.S2255_StopAcquire(hdev, ACTIVE_CHANNEL)
                 acquiring_flag = 0
                 graph.ReleaseHdc(g2)
                 graph.Dispose()
@@ -178,16 +178,16 @@ Partial Public Class Form1
                 res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata2, bmiheader(1), 0)
             End If
             ' Runs after drawing, so picdata is read before this index is passed back.
-            res = Lanvovex2255Api.S2255_DqBuf(hdev, 1, view_frame_num)
+            res = Lanvovex2255Api.S2255_DqBuf(hdev, ACTIVE_CHANNEL, view_frame_num)
             view_frame_num = view_frame_num + 1
-            If (view_frame_num = 2) Then
+            If (view_frame_num = NUMFRAMES) Then
                 view_frame_num = 0
             End If
             ' Besides repainting, this lets the Stop click run and set stopflag; without it the
             ' loop would never end.
             Application.DoEvents()                    ' Keep UI responsive.
         Loop Until stopflag = 1
-        res = Lanvovex2255Api.S2255_StopAcquire(hdev, 1)
+        res = Lanvovex2255Api.S2255_StopAcquire(hdev, ACTIVE_CHANNEL)
         acquiring_flag = 0
         graph.ReleaseHdc(g2)
         graph.Dispose()
