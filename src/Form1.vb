@@ -42,14 +42,14 @@ Partial Public Class Form1
             Me.Dispose(True)
             Exit Sub
         End If
-        mode.bright = 0
-        mode.contrast = &H5C
-        mode.saturation = &H80
-        mode.fdec = 1
-        mode.format = 1
-        mode.color = &H3203
-        mode.hue = 0
-        mode.scaling = 1
+        mode.bright = Lanvovex2255Api.DEF_BRIGHT
+        mode.contrast = Lanvovex2255Api.DEF_CONTRAST
+        mode.saturation = Lanvovex2255Api.DEF_SATURATION
+        mode.fdec = Lanvovex2255Api.DEF_FDEC
+        mode.format = Lanvovex2255Api.FORMAT_NTSC
+        mode.color = Lanvovex2255Api.DEF_COLOR
+        mode.hue = Lanvovex2255Api.DEF_HUE
+        mode.scaling = Lanvovex2255Api.DEF_SCALE
         mode.reserved = 0
 
         For i = 1 To 4
