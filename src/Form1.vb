@@ -157,7 +157,7 @@ Partial Public Class Form1
         PanelVideoWindow.Height = bmiheader(0).bmiHeader.biHeight
         stopflag = 0
         Dim graph = PanelVideoWindow.CreateGraphics
-        Dim g2 As IntPtr = graph.GetHdc
+        Dim hDC As IntPtr = graph.GetHdc
         Do
             ' Any result other than 0, whether a timeout after 2000 ms or a failure, stops
             ' acquisition.
@@ -166,16 +166,16 @@ Partial Public Class Form1
                 MsgBox("Timeout waiting for frame ready")
                 Lanvovex2255Api.S2255_StopAcquire(hdev, ACTIVE_CHANNEL)
                 acquiring_flag = 0
-                graph.ReleaseHdc(g2)
+                graph.ReleaseHdc(hDC)
                 graph.Dispose()
                 Exit Sub
             End If
             ' Assumes frames arrive alternately, frame1 (picdata1) then frame2 (picdata2),
             ' matching bmiheader(0) and bmiheader(1).
             If (view_frame_num = 0) Then
-                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata1, bmiheader(0), 0)
+                res = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata1, bmiheader(0), 0)
             ElseIf (view_frame_num = 1) Then
-                res = Lanvovex2255Api.SetDIBitsToDevice(g2, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata2, bmiheader(1), 0)
+                res = Lanvovex2255Api.SetDIBitsToDevice(hDC, 0, 0, bmiheader(view_frame_num).bmiHeader.biWidth, bmiheader(view_frame_num).bmiHeader.biHeight, 0, 0, 0, bmiheader(view_frame_num).bmiHeader.biHeight, picdata2, bmiheader(1), 0)
             End If
             ' Runs after drawing, so picdata is read before this index is passed back.
             res = Lanvovex2255Api.S2255_DqBuf(hdev, ACTIVE_CHANNEL, view_frame_num)
@@ -189,7 +189,7 @@ Partial Public Class Form1
         Loop Until stopflag = 1
         res = Lanvovex2255Api.S2255_StopAcquire(hdev, ACTIVE_CHANNEL)
         acquiring_flag = 0
-        graph.ReleaseHdc(g2)
+        graph.ReleaseHdc(hDC)
         graph.Dispose()
     End Sub
 
