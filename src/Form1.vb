@@ -121,7 +121,6 @@ Partial Public Class Form1
         Dim view_frame_num As Integer
         ' Bound 2 gives three elements; only 0 and 1 are used, one per frame buffer.
         Dim bmiheader(2) As Lanvovex2255Api.BITMAPINFO
-        Dim array(1024) As Byte
 
         Dim retval As Int64
 
